@@ -1,0 +1,3 @@
+Public Class Application
+
+End Class

@@ -1,0 +1,6 @@
+Imports System.Windows.Markup
+Imports System.Console
+
+Public Class MainWindow
+
+End Class
