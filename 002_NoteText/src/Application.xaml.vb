@@ -1,3 +1,0 @@
-Public Class Application
-
-End Class
