@@ -141,6 +141,7 @@ Public Class MainWindow : Inherits Window
     Private Sub Window_Closed(sender As Object, e As EventArgs)
         ' Fontsize is Integer, so a slider value like 12.5 is stored rounded to 12.
         My.Settings.Fontsize = slider.Value
+        My.Settings.Save()
     End Sub
 
     '実行時に呼ばれデータをロード'
