@@ -33,6 +33,7 @@ Public Class MainWindow : Inherits Window
 
         If dialogResult = True Then
             LoadTextFromFile(openDialog.FileName)
+            filesave = True
         End If
         ' On cancel FileName is empty, so filepath is reset and later saves ask for a path.
         filepath = openDialog.FileName
@@ -80,7 +81,7 @@ Public Class MainWindow : Inherits Window
 
     '名前を付けて保存'
     Private Sub Button_Click_1(sender As Object, e As RoutedEventArgs)
-        Dim SaveData
+        Dim SaveData = Text.Text
         If My.Settings.Key = "None" Then
             SaveData = Text.Text
         Else
@@ -100,23 +101,22 @@ Public Class MainWindow : Inherits Window
         saveDialog.Filter = "テキスト ファイル (*.txt)|*.txt|すべてのファイル (*.*)|*.*"
         Dim dialogResult As Boolean? = saveDialog.ShowDialog()
 
-        If dialogResult = True Then
-            SaveTextToFile(saveDialog.FileName, SaveData)
+        If dialogResult = True AndAlso SaveTextToFile(saveDialog.FileName, SaveData) Then
+            filesave = True
         End If
-
-        filesave = True
     End Sub
 
-    Private Sub SaveTextToFile(savePath As String, textToSave As String)
+    Private Function SaveTextToFile(savePath As String, textToSave As String) As Boolean
         Try
             Using writer As New StreamWriter(savePath)
                 writer.Write(textToSave)
             End Using
-
+            Return True
         Catch ex As Exception
             MessageBox.Show($"テキストの保存エラー: {ex.Message}")
+            Return False
         End Try
-    End Sub
+    End Function
 
     '実行時に呼び出し'
     Private Sub Grid_Initialized(sender As Object, e As EventArgs)
@@ -174,7 +174,7 @@ Public Class MainWindow : Inherits Window
 
                     ' The path picked here is not kept, since the window is closing.
                     If filepath = "" Then
-                        Dim SaveData
+                        Dim SaveData = Text.Text
                         If My.Settings.Key = "None" Then
                             SaveData = Text.Text
                         Else
@@ -192,10 +192,12 @@ Public Class MainWindow : Inherits Window
                         Dim dialogResult As Boolean? = saveDialog.ShowDialog()
 
                         If dialogResult = True Then
-                            SaveTextToFile(saveDialog.FileName, SaveData)
+                            e.Cancel = Not SaveTextToFile(saveDialog.FileName, SaveData)
+                        Else
+                            e.Cancel = True
                         End If
                     Else
-                        Dim SaveData
+                        Dim SaveData = Text.Text
                         If My.Settings.Key = "None" Then
                             SaveData = Text.Text
                         Else
@@ -209,11 +211,11 @@ Public Class MainWindow : Inherits Window
                             End Select
                         End If
                         ' This replaces the whole file at filepath.
-                        File.WriteAllText(filepath, SaveData)
-                        MessageBox.Show("ファイルが保存されました。")
+                        e.Cancel = Not SaveTextToFile(filepath, SaveData)
+                        If Not e.Cancel Then MessageBox.Show("ファイルが保存されました。")
                     End If
 
-                    filesave = True
+                    filesave = Not e.Cancel
             End Select
         End If
 
@@ -222,8 +224,9 @@ Public Class MainWindow : Inherits Window
     '上書き保存用ボタン'
     Private Sub Button_Click_3(sender As Object, e As RoutedEventArgs)
         Dim key As String = My.Settings.Key
+        Dim saved As Boolean
         If filepath = "" Then
-            Dim SaveData
+            Dim SaveData = Text.Text
             If My.Settings.Key = "None" Then
                 SaveData = Text.Text
             Else
@@ -241,7 +244,7 @@ Public Class MainWindow : Inherits Window
             Dim dialogResult As Boolean? = saveDialog.ShowDialog()
 
             If dialogResult = True Then
-                SaveTextToFile(saveDialog.FileName, SaveData)
+                saved = SaveTextToFile(saveDialog.FileName, SaveData)
             End If
 
             ' Later overwrite saves write straight to this path without a dialog.
@@ -249,7 +252,7 @@ Public Class MainWindow : Inherits Window
             Dim filename = System.IO.Path.GetFileName(filepath)
             Label2.Content = "Load File: " & filename
         Else
-            Dim SaveData
+            Dim SaveData = Text.Text
             If My.Settings.Key = "None" Then
                 SaveData = Text.Text
             Else
@@ -262,10 +265,10 @@ Public Class MainWindow : Inherits Window
                         End If
                 End Select
             End If
-            File.WriteAllText(filepath, SaveData)
-            MessageBox.Show("ファイルが保存されました。")
+            saved = SaveTextToFile(filepath, SaveData)
+            If saved Then MessageBox.Show("ファイルが保存されました。")
         End If
 
-        filesave = True
+        If saved Then filesave = True
     End Sub
 End Class

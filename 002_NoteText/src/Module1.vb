@@ -9,7 +9,7 @@ Imports System.Windows
 Module Module1
     Public Function Encrypt(text As String, key As String) As String
         ' return an encrypted string of the text
-        Dim textBytes() As Byte = System.Text.ASCIIEncoding.ASCII.GetBytes(text) ' converting from text to bytes
+        Dim textBytes() As Byte = System.Text.Encoding.UTF8.GetBytes(text) ' converting from text to bytes
         Dim keyDeriver As New Rfc2898DeriveBytes(key, 10) ' creating a random salt for the secret key
         Dim keyBytes() = keyDeriver.GetBytes(16) ' creating the secret key
         Dim ivBytes() = keyDeriver.GetBytes(8) ' creating the initialization vector
@@ -37,7 +37,7 @@ Module Module1
             Dim keyBytes() = keyDeriver.GetBytes(16) ' creating the secret key
             Dim ivBytes() = keyDeriver.GetBytes(8) ' creating the initialization vector
             Dim tdesdecrypter As ICryptoTransform = tdesprovider.CreateDecryptor(keyBytes, ivBytes) ' creating decryptor
-            Dim decryptedValue = System.Text.ASCIIEncoding.ASCII.GetString(
+            Dim decryptedValue = System.Text.Encoding.UTF8.GetString(
                 tdesdecrypter.TransformFinalBlock(encryptedTextBytes, 10, encryptedTextBytes.Length - 10)) ' decrypt the text
             Return decryptedValue 'return the normal text.
 
