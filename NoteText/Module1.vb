@@ -28,8 +28,7 @@ Module Module1
             End Using
 
             ' This is read after the writers are disposed, so the final padded block is included.
-            Dim encryptedText As String = Convert.ToBase64String(aesAlg.IV.Concat(memStream.ToArray).ToArray())
-            Return encryptedText
+            Return Convert.ToBase64String(aesAlg.IV.Concat(memStream.ToArray).ToArray())
         End Using
 
     End Function
@@ -57,8 +56,7 @@ Module Module1
             Using memStream As New MemoryStream(cipherText, ivLength, cipherText.Length - ivLength)
                 Using cryptStream As New CryptoStream(memStream, decryptor, CryptoStreamMode.Read)
                     Using reader As New StreamReader(cryptStream)
-                        Dim decryptedText As String = reader.ReadToEnd()
-                        Return decryptedText
+                        Return reader.ReadToEnd()
                     End Using
                 End Using
             End Using
