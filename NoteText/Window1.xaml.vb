@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Security
 Imports System.Runtime.InteropServices
-Imports System.Security.Cryptography
 Imports System.Windows
 
 ' Window1.xaml に対するインタラクション ロジック
@@ -22,7 +21,6 @@ Partial Public Class Window1
             MsgBox("鍵データは16文字の英数字のみ指定可能です現在の文字数は" & lengths.ToString & "文字です。")
             Exit Sub
         End If
-        ConvertSecureStringToString(key.SecurePassword)
         My.Settings.Key = ConvertSecureStringToString(key.SecurePassword)
         My.Settings.inf2 = check1.IsChecked.Value
         My.Settings.Save()
@@ -82,36 +80,34 @@ Partial Public Class Window1
 
     Private Sub Button_Click_1(sender As Object, e As RoutedEventArgs)
         Dim lengths As Integer = key.Password.Length
-        If lengths <> 0 Or lengths = 0 Then
-            Dim lresult As MessageBoxResult
-            If lengths <> 0 Then
-                lresult = MessageBox.Show("既に暗号化鍵が登録されています。" & Environment.NewLine &
-                                          "この処理を実行すると、現在の暗号鍵の登録は解除されます。" & Environment.NewLine &
-                                          "よろしいですか?",
-                                          "確認",
-                                          MessageBoxButton.YesNo,
-                                          MessageBoxImage.Question)
-            Else
-                lresult = MessageBoxResult.Yes
-            End If
-            If lresult = MessageBoxResult.Yes Then
+        Dim lresult As MessageBoxResult
+        If lengths <> 0 Then
+            lresult = MessageBox.Show("既に暗号化鍵が登録されています。" & Environment.NewLine &
+                                      "この処理を実行すると、現在の暗号鍵の登録は解除されます。" & Environment.NewLine &
+                                      "よろしいですか?",
+                                      "確認",
+                                      MessageBoxButton.YesNo,
+                                      MessageBoxImage.Question)
+        Else
+            lresult = MessageBoxResult.Yes
+        End If
+        If lresult = MessageBoxResult.Yes Then
 
-                ' 16文字のランダムな英数字の文字列を生成
-                Dim generatedPassword As String = GenerateRandomPassword(16)
-                ' The new key is saved at once, so it persists even if btn01 is never pressed.
-                My.Settings.Key = generatedPassword
-                My.Settings.Save()
-                ' 生成した文字列をSecureStringに変換してkeyに設定
-                Dim securePassword As New SecureString()
-                For Each c As Char In generatedPassword
-                    securePassword.AppendChar(c)
-                Next
-                key.Password = ConvertToUnsecureString(securePassword)
-                MsgBox("暗号鍵を自動で生成しました" & Environment.NewLine &
-                 "念のため暗号鍵のエクスポートは必ず行ってください")
-            ElseIf lresult = MessageBoxResult.No Then
-                MessageBox.Show("処理をキャンセルしました")
-            End If
+            ' 16文字のランダムな英数字の文字列を生成
+            Dim generatedPassword As String = GenerateRandomPassword(16)
+            ' The new key is saved at once, so it persists even if btn01 is never pressed.
+            My.Settings.Key = generatedPassword
+            My.Settings.Save()
+            ' 生成した文字列をSecureStringに変換してkeyに設定
+            Dim securePassword As New SecureString()
+            For Each c As Char In generatedPassword
+                securePassword.AppendChar(c)
+            Next
+            key.Password = ConvertToUnsecureString(securePassword)
+            MsgBox("暗号鍵を自動で生成しました" & Environment.NewLine &
+             "念のため暗号鍵のエクスポートは必ず行ってください")
+        ElseIf lresult = MessageBoxResult.No Then
+            MessageBox.Show("処理をキャンセルしました")
         End If
     End Sub
     Private Function ConvertToUnsecureString(securePassword As SecureString) As String
