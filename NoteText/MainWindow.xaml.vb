@@ -1,9 +1,6 @@
 Imports System.ComponentModel
 Imports System.IO
-Imports System.Security.Cryptography
 Imports Microsoft.Win32
-Imports System.Reflection.Metadata
-Imports System.Security
 Imports System.Windows
 Imports System.Windows.Controls
 
@@ -67,15 +64,13 @@ Public Class MainWindow : Inherits Window
 
         ' The default key "None" is 4 characters, so nothing is decrypted; only 16-character keys
         ' are tried.
-        If (My.Settings.Key <> "None") Or (My.Settings.Key <> "") Then
-            Dim key As String = My.Settings.Key
-            Select Case key.Length
-                Case 16
-                    ' Decrypt returns its input on any failure, so unencrypted files load as they
-                    ' are.
-                    Text.Text = Decrypt(Text.Text, key)
-            End Select
-        End If
+        Dim key As String = My.Settings.Key
+        Select Case key.Length
+            Case 16
+                ' Decrypt returns its input on any failure, so unencrypted files load as they
+                ' are.
+                Text.Text = Decrypt(Text.Text, key)
+        End Select
 
     End Sub
 
@@ -131,10 +126,10 @@ Public Class MainWindow : Inherits Window
 
     'オプション画面に遷移'
     Private Sub conf_Click(sender As Object, e As RoutedEventArgs) Handles conf.Click
-        Dim sc As New Window1
+        Dim optionWindow As New Window1
         ' Show is modeless, so the editor stays usable while it is open; settings are read again
         ' at each load and save.
-        sc.Show()
+        optionWindow.Show()
     End Sub
 
     'スライダーの値をアプリケーション設定に保持'
